@@ -5,7 +5,7 @@ Partial Public Class frmSendingMfgDataToEngine
     ''' One tick runs exactly one state of the programming sequence. A failing state keeps
     ''' m_PresentState unchanged, so the next tick retries it.
     ''' </summary>
-    Private Sub tmrStateMachine_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub tmrStateMachine_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrStateMachine.Tick
         ' Static locals keep their values between ticks and between passes through
         ' PREP_FOR_GET_PORTS_STATE on this form, so each one is reset only where a state assigns
         ' it.

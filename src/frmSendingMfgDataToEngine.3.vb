@@ -104,7 +104,7 @@ Partial Public Class frmSendingMfgDataToEngine
     Friend WithEvents txtPhoneNumber As System.Windows.Forms.MaskedTextBox
     Friend WithEvents txtZip As System.Windows.Forms.MaskedTextBox
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
 
         If clbStatus.Visible Then
 

@@ -16,13 +16,95 @@ Partial Public Class frmSendingMfgDataToEngine
     Friend WithEvents lblCustomerName As Label
     Friend WithEvents Label44 As Label
     Friend WithEvents btnStartTIUSearch As Button
+    Friend WithEvents Label1 As Label
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label3 As Label
+    Friend WithEvents Label4 As Label
+    Friend WithEvents Label5 As Label
+    Friend WithEvents Label6 As Label
+    Friend WithEvents Label7 As Label
+    Friend WithEvents Label8 As Label
+    Friend WithEvents Label9 As Label
+    Friend WithEvents Label10 As Label
+    Friend WithEvents Label11 As Label
+    Friend WithEvents Label12 As Label
+    Friend WithEvents Label13 As Label
+    Friend WithEvents Label14 As Label
+    Friend WithEvents Label15 As Label
+    Friend WithEvents Label16 As Label
+    Friend WithEvents Label17 As Label
+    Friend WithEvents Label19 As Label
+    Friend WithEvents Label20 As Label
+    Friend WithEvents Label21 As Label
+    Friend WithEvents Label22 As Label
+    Friend WithEvents Label24 As Label
+    Friend WithEvents Label26 As Label
+    Friend WithEvents Label27 As Label
+    Friend WithEvents Label28 As Label
+    Friend WithEvents Label29 As Label
+    Friend WithEvents Label30 As Label
+    Friend WithEvents Label31 As Label
+    Friend WithEvents Label32 As Label
+    Friend WithEvents Label33 As Label
+    Friend WithEvents Label34 As Label
+    Friend WithEvents Label35 As Label
+    Friend WithEvents Label36 As Label
+    Friend WithEvents Label37 As Label
+    Friend WithEvents Label38 As Label
+    Friend WithEvents Label39 As Label
+    Friend WithEvents Label40 As Label
+    Friend WithEvents Label41 As Label
+    Friend WithEvents Label42 As Label
+    Friend WithEvents GroupBox1 As GroupBox
+    Friend WithEvents GroupBox2 As GroupBox
+    Friend WithEvents SerialPort1 As System.IO.Ports.SerialPort
+    Friend WithEvents dlgOpenSoundFile As OpenFileDialog
+    Friend WithEvents grpStatusBox As GroupBox
+    Friend WithEvents lblEngineAddress As Label
+    Friend WithEvents lblEngineMemory As Label
+    Friend WithEvents lblEngineState As Label
+    Friend WithEvents lblEngineType As Label
+    Friend WithEvents lblLoadTime As Label
+    Friend WithEvents lblMELMEZAProductNumber As Label
+    Friend WithEvents lblPowerWarning As Label
+    Friend WithEvents lblProgress As Label
+    Friend WithEvents lblRetryRate As Label
+    Friend WithEvents lblSerialNumber As Label
+    Friend WithEvents lblTIUFound As Label
+    Friend WithEvents lnkDetails As LinkLabel
+    Friend WithEvents pbSendData As ProgressBar
+    Friend WithEvents pbSendDataTotal As ProgressBar
+    Friend WithEvents pnlProgramming As Panel
+    Friend WithEvents pnlStatus As Panel
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    Private Const BLOCK_SIZE As Integer = 512
 
     Private m_PresentState As STATE_MACHINE
-    Private m_EngineSerialPortAccess As class_EngineSerialPort
+    Private m_EngineSerialPortAccess As New class_EngineSerialPort
+    Private m_engineAddress As String = Nothing
+    Private m_engineAddressDisplay As String = Nothing
     Private r As Integer
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         Me.Close()
     End Sub
 

@@ -4,7 +4,7 @@ Option Explicit On
 Partial Public Class frmSendingMfgDataToEngineWithSound
     Inherits System.Windows.Forms.Form
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         Me.Close()
     End Sub
 

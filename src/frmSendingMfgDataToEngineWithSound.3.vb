@@ -66,7 +66,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     If dlgOpenSoundFile.FileName.Length < 47 Then
                         lblFileLoaded.Text = dlgOpenSoundFile.FileName
                     Else
-                        lblFileLoaded.Text = "..." & Right(dlgOpenSoundFile.FileName.ToString, 47)
+                        lblFileLoaded.Text = "..." & Strings.Right(dlgOpenSoundFile.FileName.ToString, 47)
                     End If
                     lblFileType.Text = m_MELMEZASoundFileAccess.m_fileEngineType
                     lblFileMemory.Text = m_MELMEZASoundFileAccess.m_fileMemorySize
@@ -706,7 +706,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 If dlgOpenSoundFile.FileName.Length < 65 Then
                     lblFileName.Text = dlgOpenSoundFile.FileName
                 Else
-                    lblFileName.Text = "..." & Right(dlgOpenSoundFile.FileName.ToString, 65)
+                    lblFileName.Text = "..." & Strings.Right(dlgOpenSoundFile.FileName.ToString, 65)
                 End If
                 pnlInstructions.Visible = False
                 pnlStatus.Visible = False

@@ -10,7 +10,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
 #Region "LinkLabel1_LinkClicked - hides/unhides the clbStatus CheckedListBox"
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
 
         If clbStatus.Visible = True Then
             clbStatus.Visible = False
@@ -78,7 +78,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
     ''' <summary>
     ''' Checks the required fields. Only a clean pass moves on to the TIU search panel.
     ''' </summary>
-    Private Sub btnOKDataEntry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnOKDataEntry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOKDataEntry.Click
 
         Dim errMsg As String
 

@@ -36,4 +36,13 @@ Public Class FormTests
         main.Close()
     End Sub
 
+    <Fact>
+    Public Sub SettingsNeverAssignedAreSavedAndReadBackWithTheirDefaults()
+        Dim settings As New MySettings With {.MfgDataCustomerName = "Ann Walker"}
+        settings.Save()
+        settings = New MySettings
+        Assert.Equal("Auto", settings.ComPort)
+        Assert.Equal("100000", settings.DealerNumber)
+    End Sub
+
 End Class

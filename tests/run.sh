@@ -8,7 +8,8 @@ out=tests/bin/Debug/net48
 # The runner goes beside the tests, so that Application.StartupPath is their folder
 cp "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net472/* $out/
 set +e
-MONO_IOMAP=all timeout 1800 xvfb-run -a env LD_PRELOAD=$PWD/stubs/libptyfix.so \
+# A fresh user profile, so that the settings saved start from none
+MONO_IOMAP=all XDG_DATA_HOME=$(mktemp -d) timeout 1800 xvfb-run -a env LD_PRELOAD=$PWD/stubs/libptyfix.so \
   mono $out/xunit.console.exe $out/PelreVel0betaP.Tests.dll -noappdomain -parallel none | tee /tmp/xunit-$$.log
 status=${PIPESTATUS[0]}
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' /tmp/xunit-$$.log |

@@ -46,8 +46,8 @@ Public Class class_MELMEZASoundFile
         FBuf = My.Computer.FileSystem.ReadAllBytes(FileName)
 
         ' The header bytes read at &H191F and &H22 lie below this minimum, so those reads stay in
-        ' range.
-        If FBuf.Length < &H8000 Then
+        ' range. Above 2 MB the characters would not fit m_dataCharSet.
+        If FBuf.Length < &H8000 Or FBuf.Length > &H200000 Then
             Throw New System.ApplicationException("File size incorrect")
         End If
 

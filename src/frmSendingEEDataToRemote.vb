@@ -124,7 +124,7 @@ Public Class frmSendingEEDataToRemote
                             selectedPortIndex = My.Computer.Ports.SerialPortNames.Count - 1
                         Else
                             selectedPortIndex -= 1
-                            If selectedPortIndex < 0 Then
+                            If selectedPortIndex < 0 Or selectedPortIndex >= My.Computer.Ports.SerialPortNames.Count Then
                                 selectedPortIndex = My.Computer.Ports.SerialPortNames.Count - 1
                             End If
                         End If

@@ -83,7 +83,7 @@ Partial Public Class frmSendingMfgDataToEngine
                         _comPortNumber = My.Computer.Ports.SerialPortNames.Count - 1
                     Else
                         _comPortNumber -= 1
-                        If _comPortNumber < 0 Then _comPortNumber = My.Computer.Ports.SerialPortNames.Count - 1
+                        If _comPortNumber < 0 Or _comPortNumber >= My.Computer.Ports.SerialPortNames.Count Then _comPortNumber = My.Computer.Ports.SerialPortNames.Count - 1
                     End If
                     m_PresentState = STATE_MACHINE.OPEN_PORT_STATE
                 End If
@@ -507,7 +507,7 @@ Partial Public Class frmSendingMfgDataToEngine
                     ' m_maxCharAddress \ 2 is the last byte address, and it is included. With a
                     ' last address of 1000 and a block size of 300, reads start at 0, 300 and 600,
                     ' and then FINAL_READ_DATA_STATE reads 101 bytes from 900.
-                    If _charBlockCount >= m_EngineSerialPortAccess.m_maxCharAddress \ 2 Then
+                    If _charBlockCount > m_EngineSerialPortAccess.m_maxCharAddress \ 2 Then
                         _charBlockCount = 0
                         m_PresentState = STATE_MACHINE.MERGE_NEW_MFG_DATA_STATE
                     ElseIf (_charBlockCount + BLOCK_SIZE) > m_EngineSerialPortAccess.m_maxCharAddress \ 2 Then
@@ -667,7 +667,7 @@ Partial Public Class frmSendingMfgDataToEngine
                         pbSendDataTotal.Value += 256
                         pbSendData.Value = _sectorCharCount
 
-                        lblProgress.Text = Convert.ToString(CInt((_sectorCharCount - pbSendDataTotal.Minimum) / (pbSendDataTotal.Maximum - pbSendDataTotal.Minimum) * 100)) & "% Complete"
+                        lblProgress.Text = Convert.ToString(CInt((pbSendDataTotal.Value - pbSendDataTotal.Minimum) / (pbSendDataTotal.Maximum - pbSendDataTotal.Minimum) * 100)) & "% Complete"
                         m_errorMsg = ""
                         m_stateRetryCount = 3
                         m_PresentState = STATE_MACHINE.COMPLETE_ERASE_AND_WRITE_SECTOR_STATE
@@ -686,10 +686,12 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 Try
                     ' Each tick sends exactly BLOCK_SIZE bytes from the current offset. This state
-                    ' has no retry counter, so one failed write goes straight to ErrorBox.
+                    ' has no retry counter, so one failed write goes straight to ErrorBox, and the
+                    ' block is sent again on the next tick.
                     m_EngineSerialPortAccess.m_comPort.Write(m_EngineSerialPortAccess.m_byteCharArray, _sectorCharCount, BLOCK_SIZE)
                 Catch ex As Exception
                     ErrorBox(ex.Message, True)
+                    Exit Select
                 End Try
                 _sectorCharCount += BLOCK_SIZE
                 ' The total bar advances by 256 for every block, whatever BLOCK_SIZE is.
@@ -906,12 +908,11 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 lblPowerWarning.Visible = False
 
-                ' The state moves on before the log write. A logging failure therefore does not
-                ' repeat WriteMfgData; unless the retry count is already used up, the next tick
-                ' shows completion.
-                m_PresentState = STATE_MACHINE.COMPLETE_STATE
+                ' The state moves on only after the log write, so a logging failure repeats
+                ' WriteMfgData on the next tick until the retry count is used up.
                 Try
                     WriteMfgData()
+                    m_PresentState = STATE_MACHINE.COMPLETE_STATE
                 Catch ex As Exception
                     m_errorMsg = m_errorMsg & vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
                     m_stateRetryCount = m_stateRetryCount - 1

@@ -365,8 +365,8 @@ Partial Public Class frmSendingMfgDataToEngine
 
             tempMfgData = tempMfgData + Me.txtMELMEZAProductNumber.Text + vbTab
 
-            ' Here the dealer number is not padded, so this composite matches the engine's serial
-            ' only when the dealer number is six characters.
+            ' Here the dealer number is not padded. The engine's serial is right-aligned in 32
+            ' characters, so its padding only adds leading spaces and this composite matches it.
             tempMfgData = tempMfgData + My.Settings.DealerNumber
 
             tempMfgData = tempMfgData + Mid(Now.Year.ToString, 3, 2)
@@ -389,9 +389,8 @@ Partial Public Class frmSendingMfgDataToEngine
 
             tempMfgData = tempMfgData + Me.txtSoundFilename.Text.Trim() + vbTab
 
-            ' Str puts a leading space before a positive number, so this date column starts with a
-            ' space.
-            tempMfgData = tempMfgData + Str(Now.Year) + "/" + Str(Now.Month).Trim().PadLeft(2, "0") + "/" + Str(Now.Day).Trim().PadLeft(2, "0") + vbTab
+            ' Str puts a leading space before a positive number, hence Trim.
+            tempMfgData = tempMfgData + Str(Now.Year).Trim() + "/" + Str(Now.Month).Trim().PadLeft(2, "0") + "/" + Str(Now.Day).Trim().PadLeft(2, "0") + vbTab
 
             tempMfgData = tempMfgData + Me.txtDSPFilename.Text.Trim() + vbTab
 

@@ -125,7 +125,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         PortScanIndex = My.Computer.Ports.SerialPortNames.Count - 1
                     Else
                         PortScanIndex -= 1
-                        If PortScanIndex < 0 Then PortScanIndex = My.Computer.Ports.SerialPortNames.Count - 1
+                        If PortScanIndex < 0 Or PortScanIndex >= My.Computer.Ports.SerialPortNames.Count Then PortScanIndex = My.Computer.Ports.SerialPortNames.Count - 1
                     End If
                     m_PresentState = STATE_MACHINE.OPEN_PORT_STATE
                 End If
@@ -435,6 +435,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         m_PresentState = STATE_MACHINE.PREP_FOR_GET_PORTS_STATE
                     End If
                 Catch ex As Exception
+                    m_errorMsg &= vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
                     m_stateRetryCount -= 1
                     If m_stateRetryCount <= 0 Then
                         ErrorBox(m_errorMsg, True)
@@ -811,7 +812,9 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.m_comPort.Write(m_MELMEZASoundFileAccess.m_dataCharSet, CharAddress, BLOCK_SIZE)
                 Catch ex As Exception
-                    ErrorBox(m_errorMsg, True)
+                    ErrorBox(ex.Message, True)
+                    ' A block that was not sent is sent again on the next tick.
+                    Exit Select
                 End Try
 
                 ' CharAddress always advances by a full BLOCK_SIZE. The >= test below ends the
@@ -1115,7 +1118,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
                 Try
                     'set the volume
-                    m_EngineSerialPortAccess.SendAndResponseLine("v0000", " okay")
+                    m_EngineSerialPortAccess.SendAndResponseLine("v0010", " okay")
                     m_errorMsg = ""
                     m_stateRetryCount = 3
 
@@ -1287,11 +1290,11 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
                 lblPowerWarning.Visible = False
 
-                ' The next state is set before the log write. If WriteMfgData throws, the next
-                ' tick goes on to COMPLETE_STATE and the log write is not repeated.
-                m_PresentState = STATE_MACHINE.COMPLETE_STATE
+                ' The next state is set only after the log write. If WriteMfgData throws, the
+                ' next tick repeats the log write until the retry count is used up.
                 Try
                     WriteMfgData()
+                    m_PresentState = STATE_MACHINE.COMPLETE_STATE
                 Catch ex As Exception
                     m_errorMsg &= vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
                     m_stateRetryCount -= 1

@@ -236,7 +236,8 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
             stringData = stringData & My.Settings.DealerNumber & vbTab
             stringData = stringData & txtMELMEZAProductNumber.Text & vbTab
             ' This column joins the dealer number, yymmdd, the product number and the serial with
-            ' no separators or padding, unlike the padded block in MergeMfgData.
+            ' no separators or padding. The padded block in MergeMfgData is right-aligned, so its
+            ' padding only adds leading spaces.
             stringData = stringData & My.Settings.DealerNumber
 
             stringData = stringData & Mid(Now.Year.ToString, 3, 2)
@@ -252,7 +253,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
             stringData = stringData & txtPCBRevData.Text.Trim & vbTab
             stringData = stringData & txtSoundFilename.Text.Trim & vbTab
 
-            stringData = stringData & Str(Now.Year) & "/" & Str(Now.Month).Trim.PadLeft(2, "0"c) & _
+            stringData = stringData & Str(Now.Year).Trim & "/" & Str(Now.Month).Trim.PadLeft(2, "0"c) & _
                                     "/" & Str(Now.Day).Trim.PadLeft(2, "0"c) & vbTab
 
             stringData = stringData & txtDSPFilename.Text.Trim & vbTab

@@ -36,6 +36,11 @@ Public Class EngineTests
             Dim form As New frmSendingMfgDataToEngine
             form.Show()
             EnterData(form)
+            TickUntil(form, frmSendingMfgDataToEngine.STATE_MACHINE.APPEND_TO_FILE_STATE)
+            'A log write that fails once is made again, not lost
+            Using File.Open(Path.Combine(Application.StartupPath, "4242.txt"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                Tick(form)
+            End Using
             TickUntil(form, frmSendingMfgDataToEngine.STATE_MACHINE.COMPLETE_STATE)
             CloseDone(form)
 

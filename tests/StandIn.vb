@@ -52,12 +52,15 @@ Public Module Privates
     ''' Runs the form's timer ticks, one state each, until it reaches the state.
     ''' </summary>
     Public Sub TickUntil(ByVal form As Form, ByVal state As Object)
-        Dim tick As MethodInfo = form.GetType.GetMethod("tmrStateMachine_Tick", BindingFlags.NonPublic Or BindingFlags.Instance)
         For n As Integer = 1 To 50000
             If GetField(form, "m_PresentState").Equals(state) Then Exit Sub
-            tick.Invoke(form, {form, EventArgs.Empty})
+            Tick(form)
         Next n
         Assert.Equal(state, GetField(form, "m_PresentState"))
+    End Sub
+
+    Public Sub Tick(ByVal form As Form)
+        form.GetType.GetMethod("tmrStateMachine_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {form, EventArgs.Empty})
     End Sub
 
     ''' <summary>

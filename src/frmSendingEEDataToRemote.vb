@@ -62,7 +62,6 @@ Public Class frmSendingEEDataToRemote
         ' reset, on completion, and selectedPortIndex is never reset.
         Static PbCount As Integer = 0
         Static selectedPortIndex As Integer = -1
-        Static BlockReadCount As Integer = 0
         Static SearchCount As Integer = 0
 
         ' The timer is stopped while a step runs so that modal dialogs and blocking serial calls
@@ -229,8 +228,6 @@ Public Class frmSendingEEDataToRemote
                     ' The bars are set up only at the start of a transfer, when no blocks have
                     ' been counted yet.
                     If PbCount = 0 Then
-                        PbCount = 0
-
                         pbSendData.Minimum = 0
                         pbSendData.Maximum = m_EERemoteFileAccess.m_dataRecords.Length
                         pbSendDataTotal.Minimum = 0
@@ -238,8 +235,6 @@ Public Class frmSendingEEDataToRemote
 
                         lblStatus.Text = "Sending the EE Data to the Remote using TIU on " & m_TIURemoteEEDataSerialPortAccess.m_comPort.PortName.ToString() & "  (" & PbCount.ToString.Trim.PadLeft(4, "0") & ")"
                     End If
-                    BlockReadCount = 500
-
                     m_errorMsg = ""
                     m_stateRetryCount = 3
 
@@ -275,7 +270,6 @@ Public Class frmSendingEEDataToRemote
                                 PbCount = 0
                                 m_PresentState = STATE_MACHINE.COMPLETE_STATE
                             End If
-                        ElseIf ack_nackResult = "N" Then
                         End If
 
                         ' Any completed exchange, including a non-"A" reply, restores the full

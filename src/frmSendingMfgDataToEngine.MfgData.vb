@@ -305,10 +305,6 @@ Partial Public Class frmSendingMfgDataToEngine
 
             tempMfgData &= sernum.PadLeft(32, " ")
 
-            Dim MyData(20000) As Byte
-
-            Dim hexstring As String = Nothing
-
             Dim [BYTE] As Byte
 
             ' Each character becomes two uppercase ASCII hex digits, written upward from &H3BA4.

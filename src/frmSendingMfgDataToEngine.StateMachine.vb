@@ -479,8 +479,6 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 lblStatus.Text = "Getting the Existing Sector Data from the Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & "   (" & Hex(_charBlockCount).Trim.PadLeft(4, "0"c) & ")"
                 If _charBlockCount = 0 Then
-                    _charBlockCount = 0
-
                     pbSendDataTotal.Minimum = 0
                     ' The total bar covers twice the read range, so reading fills only the first
                     ' half. The write phase adds the rest.

@@ -86,7 +86,6 @@ Partial Public Class frmSendingMfgDataToEngine
     Private m_EngineSerialPortAccess As New class_EngineSerialPort
     Private m_engineAddress As String = Nothing
     Private m_engineAddressDisplay As String = Nothing
-    Private r As Integer
 
     Public Sub New()
         InitializeComponent()

@@ -1,12 +1,5 @@
-Imports PelreVel._0_betaP.class_CVTFile
-
 Partial Public Class frmSendingMfgDataToEngineWithSound
     Inherits System.Windows.Forms.Form
-
-#Region "form-level constants and variables"
-
-#End Region
-
 
 #Region "LinkLabel1_LinkClicked - hides/unhides the clbStatus CheckedListBox"
 
@@ -149,8 +142,6 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
         Dim cksum As Integer
         Dim datavalue As Byte
         Dim hin As Byte
-        Dim StrData As String
-        Dim mfgBytes() As Byte
 
         Try
             'engine cab number, road name and engine name are all char data
@@ -184,10 +175,6 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
             newData = newData & txtCustomerName.Text.Trim.PadRight(32, " "c).Substring(0, 15)     'chopped down from 32 to 15 bytes
             mfgData = mfgData & newData.PadLeft(32, " "c)
 
-            ReDim mfgBytes(20000)
-
-            StrData = Nothing
-            datavalue = 0
             addr = &H3BA4
             ' With every field at nominal width the record is 262 characters, or 524 bytes, and
             ' ends at &H3DAF.
@@ -292,7 +279,6 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
         m_PresentState = STATE_MACHINE.SELECT_FILE_STATE
         tmrStateMachine.Enabled = True
-        Exit Sub
 
     End Sub
 

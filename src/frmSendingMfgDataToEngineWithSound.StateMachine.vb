@@ -17,7 +17,6 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
         Static PortScanIndex As Integer = -1
         Static TIUSearchCount As Integer = 0
-        Static StateRetryCount As Integer = 0
 
         Dim EngineAddress As Integer
         Dim ParamData As String

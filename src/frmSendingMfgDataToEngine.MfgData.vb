@@ -104,7 +104,7 @@ Partial Public Class frmSendingMfgDataToEngine
     Friend WithEvents txtPhoneNumber As System.Windows.Forms.MaskedTextBox
     Friend WithEvents txtZip As System.Windows.Forms.MaskedTextBox
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
+    Private Sub lnkDetails_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
 
         If clbStatus.Visible Then
 
@@ -249,7 +249,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
         Try
 
-            Dim tempB As Byte
+            Dim charByte As Byte
 
             ' PadLeft never truncates, so each field is 32 characters only when its text is at
             ' most 32. Longer text is kept whole and moves every later field.
@@ -305,7 +305,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
             tempMfgData &= sernum.PadLeft(32, " ")
 
-            Dim [BYTE] As Byte
+            Dim nibble As Byte
 
             ' Each character becomes two uppercase ASCII hex digits, written upward from &H3BA4.
             ' For example 'A' (&H41) becomes the bytes 52 and 49 ("4", "1"). The whole block is
@@ -318,21 +318,21 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 ' First convert the character ot ASCII.
 
-                tempB = Convert.ToByte(Val("&H" & Hex(AscW(tempMfgData.Chars(cnt))).Trim))
+                charByte = Convert.ToByte(Val("&H" & Hex(AscW(tempMfgData.Chars(cnt))).Trim))
 
                 ' Then separate into two nibbles, Hi and Low.
 
-                [BYTE] = (tempB And &HF0) >> 4
+                nibble = (charByte And &HF0) >> 4
 
                 ' Adding 55 maps 10 to 15 onto "A" to "F", and adding 48 maps 0 to 9 onto "0" to
                 ' "9".
-                m_EngineSerialPortAccess.m_byteCharArray(nextAddress) = IIf([BYTE] >= 10, [BYTE] + 55, [BYTE] + 48)
+                m_EngineSerialPortAccess.m_byteCharArray(nextAddress) = IIf(nibble >= 10, nibble + 55, nibble + 48)
 
                 nextAddress += 1
 
-                [BYTE] = tempB And &HF
+                nibble = charByte And &HF
 
-                m_EngineSerialPortAccess.m_byteCharArray(nextAddress) = IIf([BYTE] >= 10, [BYTE] + 55, [BYTE] + 48)
+                m_EngineSerialPortAccess.m_byteCharArray(nextAddress) = IIf(nibble >= 10, nibble + 55, nibble + 48)
 
                 nextAddress += 1
 

@@ -14,13 +14,13 @@ Partial Public Class frmSendingMfgDataToEngine
         ' -1 means no port has been chosen yet. It is not reset on a restart, so a later pass
         ' carries on from the previous index.
         Static _comPortNumber As Integer = -1
-        Static _maxProgrammingRetry As Integer = 3
+        Static _sectorRetryCount As Integer = 3
         Static _sectorCount As Integer = 0
-        Static _blockCount As Integer = 0
+        Static _sectorsToProgram As Integer = 0
         ' Read offset in bytes. It is reset to 0 only when a read ends in READ_DATA_STATE, not
         ' when it ends in FINAL_READ_DATA_STATE.
         Static _charBlockCount As Integer = 0
-        Static _PortScan As Integer = 0
+        Static _TIUSearchCount As Integer = 0
         Dim writeResult As String
 
         ' The timer is stopped for the whole tick so a tick cannot start again while a MsgBox or a
@@ -65,7 +65,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 lblPowerWarning.Visible = False
 
-                _PortScan = 0
+                _TIUSearchCount = 0
                 m_PresentState = STATE_MACHINE.GET_PORTS_STATE
 
             '=====================================================================================
@@ -127,15 +127,15 @@ Partial Public Class frmSendingMfgDataToEngine
 
             '=====================================================================================
             Case STATE_MACHINE.SEARCH_FOR_TIU_STATE
-                ' PadRight adds one dot per attempt: at _PortScan 0 the tail is " ", and at 5 it
-                ' is " ....".
-                lblStatus.Text = "Searching for TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & " ".PadRight(_PortScan, "."c)
-                _PortScan = _PortScan + 1
+                ' PadRight adds one dot per attempt: at _TIUSearchCount 0 the tail is " ", and at 5
+                ' it is " ....".
+                lblStatus.Text = "Searching for TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & " ".PadRight(_TIUSearchCount, "."c)
+                _TIUSearchCount = _TIUSearchCount + 1
                 ' The warning appears on every 51st attempt, and the counter then starts over.
-                If _PortScan > 50 Then
+                If _TIUSearchCount > 50 Then
                     MsgBox("WARNING: The program is having a hard time finding a TIU connected." & vbCrLf & _
                             "Confirm that all the connections are correct and cycle power on the TIU.", MsgBoxStyle.Exclamation)
-                    _PortScan = 0
+                    _TIUSearchCount = 0
                 End If
                 clbStatus.Items.Insert(0, lblStatus.Text)
                 Update()
@@ -602,20 +602,20 @@ Partial Public Class frmSendingMfgDataToEngine
                 tmrStateMachine.Interval = 1
                 lblStatus.Text = "Sending the SN Data to the Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
 
-                ' _blockCount is set to 0 here and never changed anywhere else.
+                ' _sectorsToProgram is set to 0 here and never changed anywhere else.
                 ' COMPLETE_ERASE_AND_WRITE_SECTOR_STATE therefore ends after sector 0, and the
                 ' status text reads "0 of 0".
-                _blockCount = 0 'set for start of first sector
+                _sectorsToProgram = 0
                 _sectorCount = 0
                 m_errorMsg = ""
                 m_stateRetryCount = 3
                 ' Whole-sector retry budget: erase, write, response check and verify may be
                 ' repeated from the erase step up to this many times in total.
-                _maxProgrammingRetry = 3
+                _sectorRetryCount = 3
                 m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
 
             Case STATE_MACHINE.ERASE_SECTOR_STATE
-                lblStatus.Text = "Erasing Sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
+                lblStatus.Text = "Erasing Sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
 
                 clbStatus.Items.Insert(0, lblStatus.Text)
                 Update()
@@ -637,7 +637,7 @@ Partial Public Class frmSendingMfgDataToEngine
                 '=====================================================================================
             Case STATE_MACHINE.BEGIN_WRITE_SECTOR_STATE
                 ' The label shows half of the array offset: an offset of 512 shows as "0100".
-                lblStatus.Text = "Writing Sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " to Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & "   (" & Hex(_sectorCharCount / 2).Trim.PadLeft(4, "0"c) & ")"
+                lblStatus.Text = "Writing Sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " to Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & "   (" & Hex(_sectorCharCount / 2).Trim.PadLeft(4, "0"c) & ")"
                 clbStatus.Items.Insert(0, lblStatus.Text)
                 Update()
 
@@ -680,7 +680,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 '=====================================================================================
             Case STATE_MACHINE.WRITE_SECTOR_DATA_STATE
-                lblStatus.Text = "Writing Sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & "   (" & Hex(_sectorCharCount / 2).Trim.PadLeft(4, "0"c) & ")"
+                lblStatus.Text = "Writing Sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString & "   (" & Hex(_sectorCharCount / 2).Trim.PadLeft(4, "0"c) & ")"
 
                 Try
                     ' Each tick sends exactly BLOCK_SIZE bytes from the current offset. This state
@@ -714,7 +714,7 @@ Partial Public Class frmSendingMfgDataToEngine
                     m_errorMsg = ""
                     m_stateRetryCount = 3
                     m_PresentState = STATE_MACHINE.VERIFY_SECTOR_STATE
-                    lblStatus.Text = "Verifing Sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
+                    lblStatus.Text = "Verifing Sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
                     Update()
                 Catch ex As Exception
                     ' Only the form's wait-cursor flag is cleared here. Me.Cursor still returns to
@@ -730,18 +730,18 @@ Partial Public Class frmSendingMfgDataToEngine
                         ' the third time ErrorBox is shown. The slower interval also paces the
                         ' block writes of the repeated pass until VERIFY_SECTOR_STATE sets it back
                         ' to 1 ms.
-                        _maxProgrammingRetry = _maxProgrammingRetry - 1
-                        If _maxProgrammingRetry = 0 Then
+                        _sectorRetryCount = _sectorRetryCount - 1
+                        If _sectorRetryCount = 0 Then
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
                             m_stateRetryCount = 3
-                            If _maxProgrammingRetry > 1 Then
+                            If _sectorRetryCount > 1 Then
                                 tmrStateMachine.Interval = 150
-                                lblRetryRate.Text = "Retrying sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " at slower rate."
+                                lblRetryRate.Text = "Retrying sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " at slower rate."
                             Else
                                 tmrStateMachine.Interval = 250
-                                lblRetryRate.Text = "Retrying sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " at slowest rate."
+                                lblRetryRate.Text = "Retrying sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " at slowest rate."
                             End If
                             clbStatus.Items.Insert(0, lblRetryRate.Text)
 
@@ -758,7 +758,7 @@ Partial Public Class frmSendingMfgDataToEngine
                 tmrStateMachine.Interval = 1
                 lblRetryRate.Text = ""
 
-                lblStatus.Text = "Verifing Sector " & _sectorCount.ToString & " of " & _blockCount.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
+                lblStatus.Text = "Verifing Sector " & _sectorCount.ToString & " of " & _sectorsToProgram.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
                 clbStatus.Items.Insert(0, lblStatus.Text)
                 Update()
 
@@ -775,8 +775,8 @@ Partial Public Class frmSendingMfgDataToEngine
 
                         ' Verify failures draw on the same budget as response failures but keep
                         ' the current tick interval.
-                        _maxProgrammingRetry = _maxProgrammingRetry - 1
-                        If _maxProgrammingRetry = 0 Then
+                        _sectorRetryCount = _sectorRetryCount - 1
+                        If _sectorRetryCount = 0 Then
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
@@ -789,12 +789,12 @@ Partial Public Class frmSendingMfgDataToEngine
                 '=====================================================================================
             Case STATE_MACHINE.COMPLETE_ERASE_AND_WRITE_SECTOR_STATE
                 _sectorCount = _sectorCount + 1
-                ' Sectors 0 through _blockCount are processed, both ends included.
-                If _sectorCount > _blockCount Then
+                ' Sectors 0 through _sectorsToProgram are processed, both ends included.
+                If _sectorCount > _sectorsToProgram Then
                     m_PresentState = STATE_MACHINE.SET_NORMAL_PROGRAMMING_MODE_STATE
                 Else
                     ' Each new sector gets a fresh whole-sector retry budget.
-                    _maxProgrammingRetry = 3
+                    _sectorRetryCount = 3
                     m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
                 End If
 

@@ -8,7 +8,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
         Me.Close()
     End Sub
 
-    Private Sub frmSendingMfgDataToEngine_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmSendingMfgDataToEngineWithSound_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' In CANCEL_STATE the form closes without asking; in every other state the user must
         ' confirm.
         If Not m_PresentState = STATE_MACHINE.CANCEL_STATE Then

@@ -1,9 +1,9 @@
 Partial Public Class frmSendingMfgDataToEngineWithSound
     Inherits System.Windows.Forms.Form
 
-#Region "LinkLabel1_LinkClicked - hides/unhides the clbStatus CheckedListBox"
+#Region "lnkDetails_LinkClicked - hides/unhides the clbStatus CheckedListBox"
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
+    Private Sub lnkDetails_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDetails.LinkClicked
 
         If clbStatus.Visible = True Then
             clbStatus.Visible = False
@@ -139,9 +139,9 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
         Dim newData As String
         Dim mfgData As String
         Dim addr As Integer
-        Dim cksum As Integer
-        Dim datavalue As Byte
-        Dim hin As Byte
+        Dim cnt As Integer
+        Dim nibble As Byte
+        Dim charByte As Byte
 
         Try
             'engine cab number, road name and engine name are all char data
@@ -178,21 +178,20 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
             addr = &H3BA4
             ' With every field at nominal width the record is 262 characters, or 524 bytes, and
             ' ends at &H3DAF.
-            cksum = 0                           'variable cksum is used as an index at first
 
             'merge in the data, two hex characters per char
-            For cksum = 0 To mfgData.Length - 1
+            For cnt = 0 To mfgData.Length - 1
                 ' A character above &HFF cannot fit a byte, so Convert.ToByte throws and the Catch
                 ' reports it as System Error #1.
-                hin = Convert.ToByte(Val("&H" & Hex(AscW(mfgData.Chars(cksum))).Trim))
+                charByte = Convert.ToByte(Val("&H" & Hex(AscW(mfgData.Chars(cnt))).Trim))
 
-                datavalue = (hin And &HF0) >> 4
+                nibble = (charByte And &HF0) >> 4
                 ' Adding 48 maps 0-9 to '0'-'9' and adding 55 maps 10-15 to 'A'-'F'. For example
                 ' 'A' (&H41) is written as '4', '1'.
-                m_MELMEZASoundFileAccess.m_dataCharSet(addr) = IIf(datavalue >= 10, datavalue + 55, datavalue + 48)
+                m_MELMEZASoundFileAccess.m_dataCharSet(addr) = IIf(nibble >= 10, nibble + 55, nibble + 48)
                 addr = addr + 1
-                datavalue = hin And &HF
-                m_MELMEZASoundFileAccess.m_dataCharSet(addr) = IIf(datavalue >= 10, datavalue + 55, datavalue + 48)
+                nibble = charByte And &HF
+                m_MELMEZASoundFileAccess.m_dataCharSet(addr) = IIf(nibble >= 10, nibble + 55, nibble + 48)
                 addr = addr + 1
             Next
 

@@ -18,12 +18,12 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
         Static PortScanIndex As Integer = -1
         Static TIUSearchCount As Integer = 0
 
-        Dim EngineAddress As Integer
+        Dim EnginesFound As Integer
         Dim ParamData As String
 
         Static SectorsToProgram As Integer = 0
         Static CurrentSector As Integer = 0
-        Static RetryByteCount As Integer = 3
+        Static SectorRetryCount As Integer = 3
         Static MaxCount As Integer = 0
         Static CharAddress As Integer = 0
         Static ParamDataSet As Integer = 0
@@ -276,12 +276,12 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     ' The return value is treated as a count of engines. Zero or more than one
                     ' cancels the run, and only exactly one engine goes on.
-                    EngineAddress = m_EngineSerialPortAccess.CheckForExistingEngines(m_engineAddress)
-                    If EngineAddress = 0 Then
+                    EnginesFound = m_EngineSerialPortAccess.CheckForExistingEngines(m_engineAddress)
+                    If EnginesFound = 0 Then
                         MsgBox("Critical Error.  Unable to continue" & vbCrLf & vbCrLf & "No Engine was found on the track." & vbCrLf & "Place one engine on the track and retry." & vbCrLf & vbCrLf & "NOTE: Be sure the engine addess is NOT set to 0.", MsgBoxStyle.Exclamation)
                         m_PresentState = STATE_MACHINE.CANCEL_STATE
-                    ElseIf EngineAddress > 1 Then
-                        MsgBox("Critical Error.  Unable to continue" & vbCrLf & vbCrLf & "Multiple Engines (" & EngineAddress.ToString & ") were found on the track." & vbCrLf & "Place only one engine on the track and retry.", MsgBoxStyle.Exclamation)
+                    ElseIf EnginesFound > 1 Then
+                        MsgBox("Critical Error.  Unable to continue" & vbCrLf & vbCrLf & "Multiple Engines (" & EnginesFound.ToString & ") were found on the track." & vbCrLf & "Place only one engine on the track and retry.", MsgBoxStyle.Exclamation)
                         m_PresentState = STATE_MACHINE.CANCEL_STATE
                     Else
                         m_errorMsg = ""
@@ -714,7 +714,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 lblPowerWarning.Visible = True
                 lblLoadTime.Text = IIf(m_EngineSerialPortAccess.m_engineMemorySize = "1 MB", "20 MINUTES.", "40 MINUTES.").ToString
 
-                ' CurrentSector starts at 0 on every run. RetryByteCount is set to 3 again for
+                ' CurrentSector starts at 0 on every run. SectorRetryCount is set to 3 again for
                 ' each new sector.
                 SectorsToProgram = IIf(m_EngineSerialPortAccess.m_engineMemorySize = "1 MB", m_EngineSerialPortAccess.m_numOfSectorsIn1MB, m_EngineSerialPortAccess.m_numOfSectorsIn2MB)
                 'always starts at 0
@@ -728,7 +728,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
                 m_errorMsg = ""
                 m_stateRetryCount = 3
-                RetryByteCount = 3
+                SectorRetryCount = 3
                 m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
 
 
@@ -850,18 +850,18 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     m_stateRetryCount -= 1
                     If m_stateRetryCount <= 0 Then
                         ' After three failed response checks, the whole sector is redone from the
-                        ' erase step. RetryByteCount allows three passes per sector. When it
+                        ' erase step. SectorRetryCount allows three passes per sector. When it
                         ' reaches 2 the tick slows to 150 ms, when it reaches 1 the tick slows to
                         ' 250 ms, and when it reaches 0 ErrorBox is shown. The slower interval
                         ' stays until VERIFY_SECTOR_STATE sets it back to 1.
-                        RetryByteCount -= 1
+                        SectorRetryCount -= 1
 
-                        If RetryByteCount = 0 Then
+                        If SectorRetryCount = 0 Then
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
                             m_stateRetryCount = 3
-                            If RetryByteCount > 1 Then
+                            If SectorRetryCount > 1 Then
                                 tmrStateMachine.Interval = 150
                                 lblRetryRate.Text = "Retrying sector " & CurrentSector.ToString & " of " & SectorsToProgram.ToString & " at slower rate."
                             Else
@@ -895,12 +895,12 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     m_errorMsg &= vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
                     m_stateRetryCount -= 1
                     If m_stateRetryCount <= 0 Then
-                        ' Verify failures use the same per-sector RetryByteCount budget as the
+                        ' Verify failures use the same per-sector SectorRetryCount budget as the
                         ' write response check. They restart the sector at the erase step but
                         ' leave the tick rate as it is.
-                        RetryByteCount -= 1
+                        SectorRetryCount -= 1
 
-                        If RetryByteCount = 0 Then
+                        If SectorRetryCount = 0 Then
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
@@ -930,7 +930,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     End If
                 Else
                     'go back and erase and program the next sector
-                    RetryByteCount = 3
+                    SectorRetryCount = 3
                     m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
                 End If
 

@@ -180,7 +180,7 @@ Public Class frmSendingEEDataToRemote
                     Try
                         m_TIURemoteEEDataSerialPortAccess.CheckForTIUReady()
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         m_PresentState = STATE_MACHINE.CHECK_FOR_DOWNLOAD_STATE
                     Catch ex As Exception
                         ' If no TIU answers, the next port in the rotation is tried.
@@ -195,7 +195,7 @@ Public Class frmSendingEEDataToRemote
                     Try
                         m_TIURemoteEEDataSerialPortAccess.CheckForDownloadResponse()
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         m_PresentState = STATE_MACHINE.PREP_FOR_SEND_DATA_STATE
                     Catch ex As Exception
                         ' The state is left unchanged, so the next tick retries the call. Once the
@@ -223,7 +223,7 @@ Public Class frmSendingEEDataToRemote
                         lblFileName.Text = "..." & Strings.Right(dlgOpenEEDataFile.FileName.ToString, 65)
                     End If
 
-                    lblStartTime.Text = "Started at: " & TimeOfDay.ToShortTimeString.ToString
+                    lblStartTime.Text = "Started at: " & TimeOfDay.ToShortTimeString
 
                     ' The bars are set up only at the start of a transfer, when no blocks have
                     ' been counted yet.
@@ -236,7 +236,7 @@ Public Class frmSendingEEDataToRemote
                         lblStatus.Text = "Sending the EE Data to the Remote using TIU on " & m_TIURemoteEEDataSerialPortAccess.m_comPort.PortName.ToString() & "  (" & PbCount.ToString.Trim.PadLeft(4, "0") & ")"
                     End If
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SEND_DATA_STATE
 
@@ -275,7 +275,7 @@ Public Class frmSendingEEDataToRemote
                         ' Any completed exchange, including a non-"A" reply, restores the full
                         ' retry budget.
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                     Catch ex As Exception
                         m_errorMsg &= vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
                         m_stateRetryCount -= 1
@@ -320,7 +320,7 @@ Public Class frmSendingEEDataToRemote
     Private Sub ErrorBox(ByVal errorMessage As String, Optional ByVal retryButton As Boolean = True)
         System.Media.SystemSounds.Asterisk.Play()
         If retryButton Then
-            If MsgBox("An Error has occured during " & vbCrLf & lblTitle.Text & vbCrLf & vbCrLf & "Logged as Error in" & vbCrLf & m_PresentState.ToString & vbCrLf & lblStatus.Text & vbCrLf & errorMessage, MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.OkCancel Or MsgBoxStyle.Question) = MsgBoxResult.Cancel Then
+            If MsgBox("An Error has occured during " & vbCrLf & lblTitle.Text & vbCrLf & vbCrLf & "Logged as Error in" & vbCrLf & m_PresentState.ToString & vbCrLf & lblStatus.Text & vbCrLf & errorMessage, MsgBoxStyle.RetryCancel Or MsgBoxStyle.Exclamation) = MsgBoxResult.Cancel Then
                 m_PresentState = STATE_MACHINE.CANCEL_STATE
             Else
                 m_errorMsg = ""

@@ -126,7 +126,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
             ' Retry clears the error and gives the state three more attempts. Cancel moves the
             ' machine to CANCEL_STATE.
-            If MsgBox("An Error has occured during " & vbNewLine & Me.lblTitle.Text & vbNewLine & vbNewLine & "Logged as Error in" & vbNewLine & Me.m_PresentState.ToString & vbNewLine & Me.lblStatus.Text & vbNewLine & errorMessage, CType(MsgBoxStyle.RetryCancel + MsgBoxStyle.Exclamation, MsgBoxStyle)) = MsgBoxResult.Cancel Then
+            If MsgBox("An Error has occured during " & vbNewLine & Me.lblTitle.Text & vbNewLine & vbNewLine & "Logged as Error in" & vbNewLine & Me.m_PresentState.ToString & vbNewLine & Me.lblStatus.Text & vbNewLine & errorMessage, MsgBoxStyle.RetryCancel + MsgBoxStyle.Exclamation) = MsgBoxResult.Cancel Then
 
                 Me.m_PresentState = STATE_MACHINE.CANCEL_STATE
 
@@ -318,7 +318,7 @@ Partial Public Class frmSendingMfgDataToEngine
 
                 ' First convert the character ot ASCII.
 
-                charByte = Convert.ToByte(Val("&H" & Hex(AscW(tempMfgData.Chars(cnt))).Trim))
+                charByte = Convert.ToByte(AscW(tempMfgData.Chars(cnt)))
 
                 ' Then separate into two nibbles, Hi and Low.
 

@@ -115,10 +115,8 @@ Partial Public Class frmSendingMfgDataToEngine
 
                     m_PresentState = STATE_MACHINE.SEARCH_FOR_TIU_STATE
                 Catch ex As Exception
-                    Dim _response As MsgBoxResult
-                    _response = MsgBox("WARNING: Unable to search for TIU on " & _commPort & vbCrLf & ex.Message & vbCrLf & vbCrLf & "Another running program may be using this port.", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.Question)
                     ' OK goes back to GET_PORTS_STATE, which steps to the next lower port index.
-                    If _response = MsgBoxResult.Ok Then
+                    If MsgBox("WARNING: Unable to search for TIU on " & _commPort & vbCrLf & ex.Message & vbCrLf & vbCrLf & "Another running program may be using this port.", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.Question) = MsgBoxResult.Ok Then
                         m_PresentState = STATE_MACHINE.GET_PORTS_STATE
                     Else
                         m_PresentState = STATE_MACHINE.CANCEL_STATE

@@ -26,19 +26,17 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
 
         System.Media.SystemSounds.Asterisk.Play()
         If retryButton = True Then
-            ' OkCancel (1) Or YesNo (4) gives 5, the RetryCancel buttons, and Critical (16) Or
-            ' Question (32) gives 48, the Exclamation icon. Any answer other than Cancel counts as
-            ' a retry.
+            ' Any answer other than Cancel counts as a retry.
             If MsgBox("An Error has occured during " & vbNewLine & _
                       lblTitle.Text & vbNewLine & vbNewLine & _
                       "Logged as Error in" & vbNewLine & m_PresentState.ToString & _
-                      vbNewLine & lblStatus.Text & vbNewLine & errorMessage, MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.OkCancel Or MsgBoxStyle.Question) = MsgBoxResult.Cancel Then
+                      vbNewLine & lblStatus.Text & vbNewLine & errorMessage, MsgBoxStyle.RetryCancel Or MsgBoxStyle.Exclamation) = MsgBoxResult.Cancel Then
                 m_PresentState = STATE_MACHINE.CANCEL_STATE
 
             Else
                 m_errorMsg = ""
                 ' A retry clears the stored error and gives the current state three more attempts.
-                m_stateRetryCount = 3
+                m_stateRetryCount = RETRY_COUNT
             End If
         Else
             ' An OK-only box can only return Ok, so this path always moves to CANCEL_STATE.
@@ -183,7 +181,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
             For cnt = 0 To mfgData.Length - 1
                 ' A character above &HFF cannot fit a byte, so Convert.ToByte throws and the Catch
                 ' reports it as System Error #1.
-                charByte = Convert.ToByte(Val("&H" & Hex(AscW(mfgData.Chars(cnt))).Trim))
+                charByte = Convert.ToByte(AscW(mfgData.Chars(cnt)))
 
                 nibble = (charByte And &HF0) >> 4
                 ' Adding 48 maps 0-9 to '0'-'9' and adding 55 maps 10-15 to 'A'-'F'. For example

@@ -229,7 +229,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("X0", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.CHECK_FOR_ENGINES_STATE
                 Catch ex As Exception
@@ -255,7 +255,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("Ux", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.CHECK_FOR_ENGINES_STATE
                 Catch ex As Exception
@@ -285,7 +285,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         m_PresentState = STATE_MACHINE.CANCEL_STATE
                     Else
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
 
                         lblEngineState.Text = "Found"
 
@@ -315,7 +315,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("y" & m_engineAddress, " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_SCS_MODE_STATE
                 Catch ex As Exception
@@ -336,7 +336,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SetSCSMode()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_THROTTLE_STATE
                 Catch ex As Exception
@@ -357,7 +357,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("s0000", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_VOLUME_STATE
                 Catch ex As Exception
@@ -378,7 +378,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("v0000", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_LIGHTS_STATE
                 Catch ex As Exception
@@ -399,7 +399,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("aa0", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_QUALITY_STATE
                 Catch ex As Exception
@@ -424,13 +424,13 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     ' this check.
                     If QualityResult >= 95 Then
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
 
                         m_PresentState = STATE_MACHINE.GET_ENGINE_TYPE_STATE
                     Else
                         MsgBox("Critical Error.  Unable to continue" & vbCrLf & vbCrLf & "Track Interface Quality level is too low. (" & QualityResult.ToString & ")" & vbCrLf & "Try to improve the Engine on the track and retry.", MsgBoxStyle.Exclamation)
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         m_PresentState = STATE_MACHINE.PREP_FOR_GET_PORTS_STATE
                     End If
                 Catch ex As Exception
@@ -451,7 +451,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.GetEngineType()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     lblEngineType.Text = m_EngineSerialPortAccess.m_engineType
 
@@ -491,7 +491,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.TIULongAddressSupport()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     ' A "2 MB" file can only be loaded when the TIU reports long address support.
                     If m_MELMEZASoundFileAccess.m_fileMemorySize = "2 MB" And m_EngineSerialPortAccess.m_TIUSupportsLongAddress = False Then
@@ -519,7 +519,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.EngineMemorySize()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     lblEngineMemory.Text = m_EngineSerialPortAccess.m_engineMemorySize
 
@@ -558,7 +558,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     ' MergeMfgData and the checksum use that data.
                     m_EngineSerialPortAccess.TransferMfgData(m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     If My.Settings.DealerVersion = True Then
                         m_PresentState = STATE_MACHINE.DEALER_INSERT_LOADER_INFO_STATE
@@ -583,7 +583,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.InsertLoaderData(m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.TRANSFER_ODOMETER_DATA_STATE
                 Catch ex As Exception
@@ -603,7 +603,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.TransferOdometerData(m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.TRANSFER_CHRONOMETER_DATA_STATE
                 Catch ex As Exception
@@ -623,7 +623,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.TransferChronoData(m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.MERGE_NEW_MFG_DATA_STATE
                 Catch ex As Exception
@@ -643,7 +643,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     MergeMfgData()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.CALCULATE_CHECKSUM_STATE
                 Catch ex As Exception
@@ -665,7 +665,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     ' the image it is given.
                     m_EngineSerialPortAccess.CalculateChecksumData(m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_FAST_PROGRAMMING_MODE_STATE
                 Catch ex As Exception
@@ -685,7 +685,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("Lf", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.PREP_FOR_ERASE_AND_WRITE_SECTOR_STATE
                 Catch ex As Exception
@@ -724,10 +724,10 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 ' The overall bar covers chars 0 through m_maxCharAddress, so its Maximum is one
                 ' more than the last address.
                 pbSendDataTotal.Maximum = m_EngineSerialPortAccess.m_maxCharAddress + 1
-                lblStartTime.Text = ("Started at: " & (TimeOfDay.ToShortTimeString).ToString)
+                lblStartTime.Text = "Started at: " & TimeOfDay.ToShortTimeString
 
                 m_errorMsg = ""
-                m_stateRetryCount = 3
+                m_stateRetryCount = RETRY_COUNT
                 SectorRetryCount = 3
                 m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
 
@@ -741,7 +741,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     Me.Cursor = Cursors.WaitCursor
                     m_EngineSerialPortAccess.EraseAndVerifySector(CurrentSector)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.BEGIN_WRITE_SECTOR_STATE
                 Catch ex As Exception
@@ -774,7 +774,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         pbSendData.Minimum = CharAddress
                         pbSendData.Maximum = MaxCount
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         'move on to writing the actual data
                         m_PresentState = STATE_MACHINE.WRITE_SECTOR_DATA_STATE
                     ElseIf RetStr = "Skipped" Then
@@ -790,7 +790,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         ' CharAddress &H40000 with a Maximum of &H100000 shows "25% Complete".
                         lblProgress.Text = Convert.ToString(CInt(((CharAddress - pbSendDataTotal.Minimum) / (pbSendDataTotal.Maximum - pbSendDataTotal.Minimum)) * 100)) & "% Complete"
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         'move on to completing sector and incrementing the Byte Counts
                         m_PresentState = STATE_MACHINE.COMPLETE_ERASE_AND_WRITE_SECTOR_STATE
                     End If
@@ -829,7 +829,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 'otherwise, send the next chunk of file data
                 If CharAddress >= MaxCount Then
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
                     m_PresentState = STATE_MACHINE.CHECK_WRITE_SECTOR_RESPONSE_STATE
                 End If
 
@@ -839,7 +839,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     Me.Cursor = Cursors.WaitCursor
                     m_EngineSerialPortAccess.CheckWriteSectorResponse()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.VERIFY_SECTOR_STATE
                     lblStatus.Text = "Verifing Sector " & CurrentSector.ToString & " of " & SectorsToProgram.ToString & " from Engine using TIU on " & m_EngineSerialPortAccess.m_comPort.PortName.ToString
@@ -860,7 +860,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
-                            m_stateRetryCount = 3
+                            m_stateRetryCount = RETRY_COUNT
                             If SectorRetryCount > 1 Then
                                 tmrStateMachine.Interval = 150
                                 lblRetryRate.Text = "Retrying sector " & CurrentSector.ToString & " of " & SectorsToProgram.ToString & " at slower rate."
@@ -888,7 +888,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     Me.Cursor = Cursors.WaitCursor
                     m_EngineSerialPortAccess.VerifyWriteSector(CurrentSector, m_MELMEZASoundFileAccess.m_dataCharSet)
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.COMPLETE_ERASE_AND_WRITE_SECTOR_STATE
                 Catch ex As Exception
@@ -904,7 +904,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                             ErrorBox(m_errorMsg, True)
                         Else
                             m_errorMsg = ""
-                            m_stateRetryCount = 3
+                            m_stateRetryCount = RETRY_COUNT
 
                             m_PresentState = STATE_MACHINE.ERASE_SECTOR_STATE
                         End If
@@ -963,11 +963,11 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                         ' ParamDataSet is Static, so it is put back to 0 here for the next run.
                         ParamDataSet = 0
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                         m_PresentState = STATE_MACHINE.SET_NORMAL_PROGRAMMING_MODE_STATE
                     Else
                         m_errorMsg = ""
-                        m_stateRetryCount = 3
+                        m_stateRetryCount = RETRY_COUNT
                     End If
                 Catch ex As Exception
                     m_errorMsg &= vbCrLf & "Retry count of : " & m_stateRetryCount.ToString & vbCrLf & ex.Message
@@ -990,7 +990,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     ' pairs with the "Lf" sent before the first erase.
                     m_EngineSerialPortAccess.SendAndResponseLine("Lc", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.ERASE_PARAMETER_SECTORS_STATE
                 Catch ex As Exception
@@ -1022,7 +1022,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     End If
 
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.FACTORY_RESET_STATE
                 Catch ex As Exception
@@ -1053,7 +1053,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     End If
 
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_WORKING_ADDRESS_AGAIN_STATE
                 Catch ex As Exception
@@ -1076,7 +1076,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("y" & m_engineAddress, " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_SCS_MODE_AGAIN_STATE
                 Catch ex As Exception
@@ -1097,7 +1097,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SetSCSMode()
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_VOLUME_LOW_STATE
                 Catch ex As Exception
@@ -1119,7 +1119,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     'set the volume
                     m_EngineSerialPortAccess.SendAndResponseLine("v0010", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_VOLUME_HIGH_STATE
                 Catch ex As Exception
@@ -1141,7 +1141,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     'set the volume
                     m_EngineSerialPortAccess.SendAndResponseLine("v0070", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_DIRECTION_FWD_STATE
                 Catch ex As Exception
@@ -1162,7 +1162,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("d0", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_DIRECTION_REV_STATE
                 Catch ex As Exception
@@ -1183,7 +1183,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                 Try
                     m_EngineSerialPortAccess.SendAndResponseLine("d1", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_DIRECTION_FWD_AGAIN_STATE
                 Catch ex As Exception
@@ -1205,7 +1205,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     'set the direction forward
                     m_EngineSerialPortAccess.SendAndResponseLine("d0", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_HORN_OFF_STATE
                 Catch ex As Exception
@@ -1227,7 +1227,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     'set the horn
                     m_EngineSerialPortAccess.SendAndResponseLine("bFFD", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_BELL_OFF_STATE
                 Catch ex As Exception
@@ -1249,7 +1249,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     'set the bell
                     m_EngineSerialPortAccess.SendAndResponseLine("bFFB", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.SET_TIU_SCAN_ENABLE_STATE
                 Catch ex As Exception
@@ -1270,7 +1270,7 @@ Partial Public Class frmSendingMfgDataToEngineWithSound
                     ' "X1" turns back on the scan that "X0" turned off at the start of the run.
                     m_EngineSerialPortAccess.SendAndResponseLine("X1", " okay")
                     m_errorMsg = ""
-                    m_stateRetryCount = 3
+                    m_stateRetryCount = RETRY_COUNT
 
                     m_PresentState = STATE_MACHINE.APPEND_TO_FILE_STATE
                 Catch ex As Exception
